@@ -1,0 +1,1 @@
+-- Runs after every object is upgraded. Nothing to finish yet.

@@ -1,0 +1,1 @@
+-- Runs before the objects are upgraded. Nothing to prepare yet.

@@ -1,0 +1,1 @@
+-- Checks the constraints after the data is in place. The schema declares none yet.

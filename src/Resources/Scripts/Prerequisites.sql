@@ -1,0 +1,1 @@
+-- Runs first in every upgrade, before the session factory is built. Nothing is required yet.
