@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' The jobs that need no database: usage, object order, missing origins and the console flow.
 ''' </summary>
@@ -22,14 +20,10 @@ Public Class ConsoleTests
 		Dim server = Tool.NewServer()
 		Dim r = Tool.Run($"/objects /server:{server}")
 		Assert.Equal(0, r.Code)
-		Dim lines = r.Output.Split(vbLf).Select(Function(l) l.Trim()).ToList()
-		Dim order = {"---- PASS #1 (System) ----", "System Object", "---- PASS #1 (Table) ----", "Table Canvas_Document",
+		Tool.AssertInOrder(r.Output.Replace(vbCr, ""), {"---- PASS #1 (System) ----", "System Object", "---- PASS #1 (Table) ----", "Table Canvas_Document",
 			"---- PASS #2 (Table) ----", "Table Form", "---- PASS #3 (Table) ----", "Table Explorer_Folder", "Table Form_Element",
 			"---- PASS #1 (Function, View) ----", "Function GetVersion", "---- PASS #1 (Task) ----", "Task Canvas",
-			"---- PASS #2 (Task) ----", "Task DocType", "Task FormElement", "---- PASS #3 (Task) ----", "Task ConvertForms"}
-		Dim indexes = order.Select(Function(o) lines.IndexOf(o)).ToList()
-		Assert.DoesNotContain(-1, indexes)
-		Assert.Equal(indexes.OrderBy(Function(i) i), indexes)
+			"---- PASS #2 (Task) ----", "Task DocType", "Task FormElement", "---- PASS #3 (Task) ----", "Task ConvertForms"}.Select(Function(l) l & vbLf).ToArray())
 		' Without /q or /np the run ends by waiting for a key; the end of input ends it.
 		Assert.Contains("Press any key", r.Output)
 		Assert.False(Directory.Exists(Path.Combine(Tool.StandInDir, server)))

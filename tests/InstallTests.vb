@@ -2,21 +2,12 @@
 ''' Install, failed install, history and the connection switches and prompts.
 ''' </summary>
 Public Class InstallTests
-	Private Shared Sub AssertInOrder(output As String, ParamArray texts() As String)
-		Dim at = 0
-		For Each t In texts
-			Dim i = output.IndexOf(t, at, StringComparison.Ordinal)
-			Assert.True(i >= 0, $"'{t}' missing or out of order in:{vbLf}{output}")
-			at = i + t.Length
-		Next
-	End Sub
-
 	<Fact>
 	Public Sub InstallCreatesEveryObjectAndRecordsVersions()
 		Dim server = Tool.NewServer()
 		Dim r = Tool.Run($"/q /server:{server} /db:demo")
 		Assert.Equal(0, r.Code)
-		AssertInOrder(r.Output, "Installing Database [demo] ...", "Install System: Object (v1)", "Install Table: Canvas_Document (v1)",
+		Tool.AssertInOrder(r.Output, "Installing Database [demo] ...", "Install System: Object (v1)", "Install Table: Canvas_Document (v1)",
 			"Install Table: Form_Element (v1)", "Install Function: GetVersion (v1)", "Execute Script: Data", "Execute Script: CheckConstraints",
 			"Database [demo] successfully installed.")
 		Assert.DoesNotContain("Execute Task", r.Output)
@@ -29,7 +20,7 @@ Public Class InstallTests
 		Dim other = Tool.NewServer()
 		r = Tool.Run($"/server:{other} /db:demo", vbLf & vbLf & "n" & vbLf)
 		Assert.Equal(2, r.Code)
-		AssertInOrder(r.Output, "Please review the following warnings:", "Table System_Setting: Settings start", "Install new database (y/n)?", "Install aborted by user.")
+		Tool.AssertInOrder(r.Output, "Please review the following warnings:", "Table System_Setting: Settings start", "Install new database (y/n)?", "Install aborted by user.")
 		Assert.Contains("Database [demo] does not exist.", Tool.Run($"/q /upgrade /server:{other} /db:demo").Output)
 	End Sub
 
@@ -37,27 +28,27 @@ Public Class InstallTests
 	Public Sub FailedInstallDropsTheDatabaseItCreatedUnlessKept()
 		' A product assembly that does not load makes the install fail after the database exists.
 		Dim dir = Path.Combine(Tool.StandInDir, "tool-" & Guid.NewGuid().ToString("N"))
-		For Each f In Directory.GetFiles(Tool.ToolDir, "*", SearchOption.AllDirectories)
-			Dim t = Path.Combine(dir, Path.GetRelativePath(Tool.ToolDir, f))
-			Directory.CreateDirectory(Path.GetDirectoryName(t))
-			File.Copy(f, t)
-		Next
+		Tool.CopyFolder(Tool.ToolDir, dir)
 		File.WriteAllText(Path.Combine(dir, "ProspectDirector.Broken.dll"), "not an assembly")
 		Dim server = Tool.NewServer()
 
 		Dim r = Tool.Run($"/q /server:{server} /db:demo", toolDir:=dir)
 		Assert.Equal(1, r.Code)
-		AssertInOrder(r.Output, "Database installation failed.", "Dropping Database [demo] ...")
+		Tool.AssertInOrder(r.Output, "Database installation failed.", "Dropping Database [demo] ...")
 		Assert.Contains("Database [demo] does not exist.", Tool.Run($"/q /upgrade /server:{server} /db:demo").Output)
 
 		r = Tool.Run($"/q /nodrop /server:{server} /db:demo", toolDir:=dir)
 		Assert.Equal(1, r.Code)
 		Assert.DoesNotContain("Dropping", r.Output)
 		Assert.Contains("Database [demo] is empty.", Tool.Run($"/q /upgrade /server:{server} /db:demo").Output)
+		' An empty database is installed without being created.
+		r = Tool.Run($"/q /server:{server} /db:demo")
+		Assert.Equal(0, r.Code)
+		Assert.Contains("Database [demo] successfully installed.", r.Output)
 
 		' Asked without /q; no keeps it. An existing database is never dropped.
 		r = Tool.Run($"/server:{server} /db:kept", vbLf & vbLf & "y" & vbLf & "n" & vbLf, toolDir:=dir)
-		AssertInOrder(r.Output, "Install new database (y/n)?", "Drop partially installed database (y/n)?")
+		Tool.AssertInOrder(r.Output, "Install new database (y/n)?", "Drop partially installed database (y/n)?")
 		Assert.Contains("Database [kept] is empty.", Tool.Run($"/q /upgrade /server:{server} /db:kept").Output)
 		r = Tool.Run($"/q /server:{server} /db:kept", toolDir:=dir)
 		Assert.Equal(1, r.Code)
@@ -82,7 +73,7 @@ Public Class InstallTests
 		Dim server = Tool.NewServer()
 		Dim r = Tool.Run("/server:ignored /db:ignored", server & vbLf & "typed" & vbLf & "y" & vbLf)
 		Assert.Equal(0, r.Code)
-		AssertInOrder(r.Output, "Server [ignored]:", "Database [ignored]:", $"Server: {server}", "Database: typed", "Login: Windows Authentication",
+		Tool.AssertInOrder(r.Output, "Server [ignored]:", "Database [ignored]:", $"Server: {server}", "Database: typed", "Login: Windows Authentication",
 			"Database [typed] successfully installed.")
 		r = Tool.Run($"/history /np /server:{server} /db:typed /user:sa /pwd:secret", vbLf & vbLf)
 		Assert.Contains("Login: sa", r.Output)

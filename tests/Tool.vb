@@ -61,15 +61,26 @@ Friend Module Tool
 	''' </summary>
 	Friend Function Installed() As String
 		Dim server = NewServer()
-		Dim source = Path.Combine(StandInDir, Template.Value)
-		Dim target = Path.Combine(StandInDir, server)
+		CopyFolder(Path.Combine(StandInDir, Template.Value), Path.Combine(StandInDir, server))
+		Return server
+	End Function
+
+	Friend Sub CopyFolder(source As String, target As String)
 		For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
 			Dim t = Path.Combine(target, Path.GetRelativePath(source, f))
 			Directory.CreateDirectory(Path.GetDirectoryName(t))
 			File.Copy(f, t)
 		Next
-		Return server
-	End Function
+	End Sub
+
+	Friend Sub AssertInOrder(output As String, ParamArray texts() As String)
+		Dim at = 0
+		For Each t In texts
+			Dim i = output.IndexOf(t, at, StringComparison.Ordinal)
+			Assert.True(i >= 0, $"'{t}' missing or out of order in:{vbLf}{output}")
+			at = i + t.Length
+		Next
+	End Sub
 
 	''' <summary>
 	''' Runs a batch on the stand-in and returns its first value.

@@ -11,12 +11,9 @@ DELETE FROM [dbo].[Object] WHERE [Name] = 'UpgradePDEs';
 UPDATE [dbo].[Object] SET [Name] = 'Rules' WHERE [Name] = 'UpgradeRules';")
 		Dim r = Tool.Run($"/q /server:{server} /db:demo")
 		Assert.Equal(0, r.Code)
-		Dim order = {"Current database version: 5.3.0.80", "Upgrading Database [demo] ...", "Execute Script: Prerequisites",
+		Tool.AssertInOrder(r.Output, "Current database version: 5.3.0.80", "Upgrading Database [demo] ...", "Execute Script: Prerequisites",
 			"Execute Script: BeforeUpgrade", "Upgrade Table: Query_Template (v2)", "Execute Script: Data", "Execute Script: CheckConstraints",
-			"Execute Task: UpgradePDEs (v1)", "Execute Script: AfterUpgrade", "Database [demo] successfully upgraded."}
-		Dim at = order.Select(Function(o) r.Output.IndexOf(o)).ToList()
-		Assert.DoesNotContain(-1, at)
-		Assert.Equal(at.OrderBy(Function(i) i), at)
+			"Execute Task: UpgradePDEs (v1)", "Execute Script: AfterUpgrade", "Database [demo] successfully upgraded.")
 		Assert.DoesNotContain("Execute Task: UpgradeRules", r.Output)
 		Assert.Equal("5.3.1.120", CStr(Tool.Sql(server, "SELECT [dbo].[GetVersion]()")))
 		Assert.Equal(0, CInt(Tool.Sql(server, "SELECT [IsFileBased] FROM [dbo].[Query_Template] WHERE [CustomID] = 'document'")))
@@ -64,7 +61,7 @@ UPDATE [dbo].[Object] SET [Name] = 'Rules' WHERE [Name] = 'UpgradeRules';")
 		Assert.Equal(0, r.Code)
 		Dim backups = Directory.GetFiles(Path.Combine(Tool.StandInDir, server, "Backup"))
 		Assert.Matches("demo_\d{8}_\d{6}_\d{3}\.bak$", Assert.Single(backups))
-		Assert.True(r.Output.IndexOf("Backup File:") < r.Output.IndexOf("Execute Script: Prerequisites"))
+		Tool.AssertInOrder(r.Output, "Backup File:", "Execute Script: Prerequisites")
 
 		' Answering the question decides without /q; no backup unless asked.
 		Tool.SetBack(server, "Query_Template", 2)
