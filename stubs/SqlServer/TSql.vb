@@ -37,6 +37,7 @@ Namespace System.Data.SqlClient
 		Private Shared ReadOnly TextTypes As New HashSet(Of String) From {"NVARCHAR", "VARCHAR", "NCHAR", "CHAR", "XML", "UNIQUEIDENTIFIER", "NTEXT", "TEXT", "SYSNAME"}
 		Private Const Hidden As String = "name NOT LIKE 'sqlite%' AND name <> '__functions'"
 		Private Const SysObjects As String = "(SELECT obj_id(name) AS object_id, name COLLATE NOCASE AS name, type FROM (SELECT name, CASE type WHEN 'view' THEN 'V' ELSE 'U' END AS type FROM sqlite_master WHERE type IN ('table', 'view') AND " & Hidden & " UNION ALL SELECT name, 'FN' FROM __functions))"
+		Private Const SysDatabases As String = "(SELECT value COLLATE NOCASE AS name FROM json_each(db_names()))"
 		Private Const InfoTables As String = "(SELECT 'dbo' AS TABLE_SCHEMA, name COLLATE NOCASE AS TABLE_NAME, CASE type WHEN 'view' THEN 'VIEW' ELSE 'BASE TABLE' END AS TABLE_TYPE FROM sqlite_master WHERE type IN ('table', 'view') AND " & Hidden & ")"
 		Public Sub New(con As SqlConnection, timeout As Integer, sets As List(Of Object()()), names As List(Of String()))
 			Me.Con = con : Me.Timeout = timeout : Me.Sets = sets : Me.Names = names
@@ -239,22 +240,22 @@ Namespace System.Data.SqlClient
 					File.Delete(dst)
 					Using c As New SqliteConnection(SqlConnection.OpenString(f))
 						c.Open()
-						NonQuery(c, "VACUUM INTO " & Quote(dst))
+						Direct(c, Nothing, "VACUUM INTO $p0", dst)
 					End Using
 			End Select
 		End Sub
 		' CREATE/ALTER/DROP FUNCTION [dbo].[Name]() RETURNS type AS BEGIN RETURN (expr) END: the expression is kept in __functions.
 		Private Sub FuncOp(verb As String, s As List(Of Tk))
 			Dim name As String = s(If(Pt(s, 3, "."), 4, 2)).V
-			If verb = "DROP" Then NonQuery(Con.Sqlite, "DELETE FROM __functions WHERE name = " & Quote(name), Con.Tx) : Return
+			If verb = "DROP" Then Direct(Con.Sqlite, Con.Tx, "DELETE FROM __functions WHERE name = $p0", name) : Return
 			If verb = "CREATE" AndAlso FuncBody(name) IsNot Nothing Then Throw New SqlError($"There is already an object named '{name}' in the database.")
 			Dim r As Integer = s.FindIndex(Function(x) x.W() = "RETURN"), e As Integer = s.FindLastIndex(Function(x) x.W() = "END")
 			Dim body As List(Of Tk) = s.GetRange(r + 1, e - r - 1)
 			body.RemoveAll(Function(x) x.T = ";")
-			NonQuery(Con.Sqlite, "INSERT OR REPLACE INTO __functions (name, body) VALUES (" & Quote(name) & ", " & Quote(String.Join(" ", body)) & ")", Con.Tx)
+			Direct(Con.Sqlite, Con.Tx, "INSERT OR REPLACE INTO __functions (name, body) VALUES ($p0, $p1)", name, String.Join(" ", body))
 		End Sub
 		Private Function FuncBody(name As String) As String
-			Return TryCast(Scalar(New List(Of Tk), "SELECT body FROM __functions WHERE name = " & Quote(name)), String)
+			Return TryCast(Direct(Con.Sqlite, Con.Tx, "SELECT body FROM __functions WHERE name = $p0", name), String)
 		End Function
 		Private Sub CreateTable(s As List(Of Tk))
 			Dim pa As Integer = s.FindIndex(Function(x) x.K = "p"c AndAlso x.T = "("), q As Integer = Match(s, pa)
@@ -317,12 +318,16 @@ Namespace System.Data.SqlClient
 				Return If(TypeOf v Is DBNull, Nothing, v)
 			End Using
 		End Function
-		Private Shared Sub NonQuery(con As SqliteConnection, sql As String, Optional tx As SqliteTransaction = Nothing)
+		' Runs the stand-in's own SQL, its values as parameters $p0, $p1, ...
+		Private Shared Function Direct(con As SqliteConnection, tx As SqliteTransaction, sql As String, ParamArray values() As Object) As Object
 			Using c As SqliteCommand = con.CreateCommand()
 				c.CommandText = sql : c.Transaction = tx
-				Wrap(c, Function() c.ExecuteNonQuery())
+				For i As Integer = 0 To values.Length - 1
+					c.Parameters.AddWithValue("$p" & i, values(i))
+				Next
+				Return Wrap(c, Function() c.ExecuteScalar())
 			End Using
-		End Sub
+		End Function
 		' Runs one translated statement; a result set is kept with its column types in row 0.
 		Private Sub RunSql(o As List(Of Tk))
 			Dim dml As Boolean = {"INSERT", "UPDATE", "DELETE"}.Contains(W(o, 0))
@@ -407,7 +412,7 @@ Namespace System.Data.SqlClient
 				End If
 				Dim rep As String = Nothing
 				If kw = "SYS" AndAlso Pt(t, i + 1, ".") Then
-					rep = If(W(t, i + 2) = "DATABASES", SysDatabases(), SysObjects)
+					rep = If(W(t, i + 2) = "DATABASES", SysDatabases, SysObjects)
 				ElseIf kw = "INFORMATION_SCHEMA" AndAlso Pt(t, i + 1, ".") AndAlso W(t, i + 2) = "TABLES" Then
 					rep = InfoTables
 				ElseIf kw = "OBJECT_ID" AndAlso Pt(t, i + 1, "(") AndAlso i + 3 < t.Count AndAlso t(i + 2).K = "s"c Then
@@ -513,16 +518,9 @@ Namespace System.Data.SqlClient
 			LastXml = typ
 			Return r
 		End Function
-		Private Function SysDatabases() As String
-			Dim sb As New StringBuilder("(SELECT 'master' COLLATE NOCASE AS name")
-			For Each f As String In Directory.GetFiles(Con.ServerDir, "*.mdf")
-				sb.Append(" UNION ALL SELECT ").Append(Quote(Path.GetFileNameWithoutExtension(f)))
-			Next
-			Return sb.Append(")").ToString()
-		End Function
 		' Every database holds __functions, where CREATE FUNCTION keeps its expressions.
 		Friend Shared Sub Init(c As SqliteConnection)
-			NonQuery(c, "PRAGMA journal_mode=WAL; CREATE TABLE IF NOT EXISTS __functions (name TEXT PRIMARY KEY COLLATE NOCASE, body TEXT)")
+			Direct(c, Nothing, "PRAGMA journal_mode=WAL; CREATE TABLE IF NOT EXISTS __functions (name TEXT PRIMARY KEY COLLATE NOCASE, body TEXT)")
 		End Sub
 		Private Shared Function IsNull(v As Object) As Boolean
 			Return v Is Nothing OrElse TypeOf v Is DBNull
@@ -537,6 +535,7 @@ Namespace System.Data.SqlClient
 			c.CreateFunction("QUOTENAME", New Func(Of Object, Object)(Function(s) If(IsNull(s), Nothing, "[" & CStr(s).Replace("]", "]]") & "]")), True)
 			c.CreateFunction("GETDATE", New Func(Of String)(Function() Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)))
 			c.CreateFunction("NEWID", New Func(Of String)(Function() Guid.NewGuid().ToString("D").ToUpperInvariant()))
+			c.CreateFunction("db_names", New Func(Of String)(Function() Json.JsonSerializer.Serialize({"master"}.Concat(Directory.GetFiles(serverDir, "*.mdf").Select(AddressOf Path.GetFileNameWithoutExtension)))))
 			c.CreateFunction("obj_id", New Func(Of Object, Object)(AddressOf ObjId), True)
 			c.CreateFunction("FORMAT", New Func(Of Object, Object, Object)(AddressOf Format))
 			c.CreateFunction(Of Object)("xml_row", AddressOf XmlRow, True)
