@@ -27,7 +27,8 @@ Public Class ConsoleTests
 		' Without /q or /np the run ends by waiting for a key; the end of input ends it.
 		Assert.Contains("Press any key", r.Output)
 		Assert.False(Directory.Exists(Path.Combine(Tool.StandInDir, server)))
-		Assert.DoesNotContain("Press any key", Tool.Run("/objects /np").Output)
+		' Switch names ignore case.
+		Assert.DoesNotContain("Press any key", Tool.Run("/OBJECTS /NP").Output)
 	End Sub
 
 	<Fact>
