@@ -198,9 +198,6 @@ Namespace System.Data.SqlClient
 		Public Overrides Property SourceColumn As String = ""
 		Public Overrides Property SourceColumnNullMapping As Boolean
 		Public Overrides Property Value As Object
-		' NHibernate's SQL Server drivers bind setters to these two by reflection.
-		Public Property SqlDbType As SqlDbType = SqlDbType.NVarChar
-		Public Property TypeName As String = ""
 		Public Overrides Sub ResetDbType()
 			DbType = DbType.String
 		End Sub

@@ -447,21 +447,6 @@ Namespace System.Data.SqlClient
 				If k.K = "p"c AndAlso k.T = "+" AndAlso (str OrElse (o.Count > 0 AndAlso o(o.Count - 1).K = "s"c) OrElse (i + 1 < t.Count AndAlso t(i + 1).K = "s"c)) Then k = P("||")
 				o.Add(k) : i += 1
 			End While
-			' SELECT TOP (n) ... -> SELECT ... LIMIT n
-			Dim tp As Integer = If(W(o, 0) = "SELECT", If(W(o, 1) = "TOP", 1, If(W(o, 2) = "TOP", 2, -1)), -1)
-			If tp > 0 Then
-				Dim n As Integer = If(Pt(o, tp + 1, "("), Match(o, tp + 1) - tp, 1)
-				Dim lim As List(Of Tk) = o.GetRange(tp + 1, n)
-				o.RemoveRange(tp, n + 1) : o.Add(Wd("LIMIT")) : o.AddRange(lim)
-			End If
-			' ORDER BY ... OFFSET x ROWS [FETCH FIRST|NEXT y ROWS ONLY] -> LIMIT y OFFSET x
-			Dim os As Integer = Top(o, "OFFSET"), fe As Integer = Top(o, "FETCH")
-			If os > 0 Then
-				Dim ro As Integer = o.FindIndex(os, Function(x) x.W() = "ROWS" OrElse x.W() = "ROW")
-				Dim lim As List(Of Tk) = If(fe > 0, o.GetRange(fe + 2, o.FindIndex(fe + 2, Function(x) x.W() = "ROWS" OrElse x.W() = "ROW") - fe - 2), Lex("-1"))
-				Dim off As List(Of Tk) = o.GetRange(os + 1, ro - os - 1)
-				o.RemoveRange(os, o.Count - os) : o.Add(Wd("LIMIT")) : o.AddRange(lim) : o.Add(Wd("OFFSET")) : o.AddRange(off)
-			End If
 			LastXml = False
 			Dim f As Integer = Top(o, "FOR", "XML")
 			If f >= 0 Then o = ForXml(o, f)
