@@ -27,10 +27,6 @@ Public Class CanvasTests
 		Return id
 	End Function
 
-	Private Shared Function Load(server As String, id As Guid) As XElement
-		Return XElement.Parse(CStr(Tool.Sql(server, "SELECT [Content] FROM [dbo].[Canvas_Document] WHERE [DocumentID] = @p0", id)))
-	End Function
-
 	Private Shared Sub Upgrade(server As String)
 		Dim r = Tool.Run($"/q /server:{server} /db:demo")
 		Assert.True(r.Code = 0, r.Output)
@@ -48,7 +44,7 @@ Public Class CanvasTests
 <Element i:type=""Button""><Attributes><Attribute><Key>scripts</Key><Value>x</Value></Attribute></Attributes><ID>{Guid.NewGuid()}</ID><CacheExpiration>5</CacheExpiration></Element>
 </Elements></Section></Sections></DocumentContent>")
 		Upgrade(server)
-		Dim root = Load(server, id)
+		Dim root = Tool.Document(server, id)
 		Assert.Equal("http://schemas.vendor.example/v6.0.0/canvas", root.Name.NamespaceName)
 		Assert.Empty(root.<c:Sections>)
 		Dim xsiType As XName = "{http://www.w3.org/2001/XMLSchema-instance}type"
@@ -73,7 +69,7 @@ Public Class CanvasTests
 			Clickable("ImageButtonElement", "builtin", "open-global-view", Param("View ID", "Text")) &
 			Clickable("ButtonElement", "other", "open-entity", Param("Folder ID", "Text"))))
 		Upgrade(server)
-		Dim types = Load(server, id).<c:Elements>.<c:Element>.Select(Function(e) String.Join(",", e.<c:OnClick>.<c:Parameters>.<c:Parameter>.Select(Function(p) p.<c:Name>.Value & ":" & p.<c:Type>.Value)))
+		Dim types = Tool.Document(server, id).<c:Elements>.<c:Element>.Select(Function(e) String.Join(",", e.<c:OnClick>.<c:Parameters>.<c:Parameter>.Select(Function(p) p.<c:Name>.Value & ":" & p.<c:Type>.Value)))
 		Assert.Equal({"entityId:Text,folderId:String", "folderId:String", "viewId:String", "Folder ID:Text"}, types)
 	End Sub
 
@@ -86,7 +82,7 @@ Public Class CanvasTests
 <Element i:type=""BatchField""><Attributes/><Hash>old</Hash><ID>{Guid.NewGuid()}</ID><EntityID><Text>[[~/parent]]</Text></EntityID><IsRequired><Text>[[~/canEdit]]</Text><Value>true</Value></IsRequired></Element>
 </Elements><Hash>old</Hash></DocumentContent>")
 		Upgrade(server)
-		Dim root = Load(server, id)
+		Dim root = Tool.Document(server, id)
 		Dim vars = root.<c:Variables>.<c:Variable>.ToList()
 		Assert.Equal({"var1:Boolean:[[~/canEdit]]", "var2:Number:[[~/parent]]"}, vars.Select(Function(v) $"{v.<c:Name>.Value}:{v.<c:Type>.Value}:{v.<c:LocalValue>.Value}"))
 		Dim button = root.<c:Elements>.<c:Element>(0)
@@ -115,11 +111,10 @@ Public Class CanvasTests
 			$"<Element i:type=""ChartElement""><Attributes><Attribute><Key>Style</Key><Value>{style}</Value></Attribute></Attributes><ID>{Guid.NewGuid()}</ID></Element>" &
 			Clickable("ButtonElement", "builtin", "execute-rule", Param("Entity ID", "Text"), Param("Script Name", "Text", "approve"), Param("Refresh", "Text", "1"))))
 		Upgrade(server)
-		Dim elements = Load(server, id).<c:Elements>.<c:Element>.ToList()
-		Dim attr = Function(e As XElement, key As String) e.<c:Attributes>.<c:Attribute>.Single(Function(a) a.<c:Key>.Value = key).<c:Value>.Value
-		Assert.Equal("var(--base-2-back-color)", attr(elements(0), "BackgroundColor"))
-		Assert.Equal("#123456", attr(elements(0), "BorderColor"))
-		Dim json = Newtonsoft.Json.Linq.JObject.Parse(attr(elements(1), "Style"))
+		Dim elements = Tool.Document(server, id).<c:Elements>.<c:Element>.ToList()
+		Assert.Equal("var(--base-2-back-color)", Tool.Attr(elements(0), "BackgroundColor"))
+		Assert.Equal("#123456", Tool.Attr(elements(0), "BorderColor"))
+		Dim json = Newtonsoft.Json.Linq.JObject.Parse(Tool.Attr(elements(1), "Style"))
 		Assert.Equal("var(--base-1-text-color)", CStr(json.SelectToken("title.color")))
 		Assert.Equal("var(--base-1-back-color)", CStr(json.SelectToken("chartArea.backColor")))
 		Assert.Equal("#112233", CStr(json.SelectToken("chartArea.borderColor")))
@@ -157,7 +152,7 @@ Public Class CanvasTests
 		Dim bounds = "<Bounds xmlns=""http://schemas.datacontract.org/2004/07/ProspectDirector.Core.Queries""><Anchor><DocTypes><Items></Items><Unassigned>true</Unassigned></DocTypes></Anchor></Bounds>"
 		Tool.Sql(server, "INSERT INTO [dbo].[View] ([TemplateID], [Bounds]) VALUES (@p0, @p2), (@p1, @p2)", fileTemplate, template, bounds)
 		Upgrade(server)
-		Dim charts = Load(server, id).<c:Elements>.<c:Element>.Select(Function(e) e.<c:Anchor>.<q:DocTypes>.Single()).ToList()
+		Dim charts = Tool.Document(server, id).<c:Elements>.<c:Element>.Select(Function(e) e.<c:Anchor>.<q:DocTypes>.Single()).ToList()
 		Assert.Equal({$"3,{docType}", "3"}, charts.Select(Function(d) d.<q:Items>.Value))
 		Assert.All(charts, Sub(d) Assert.Empty(d.<q:Unassigned>))
 		Dim views = {fileTemplate, template}.Select(Function(t) XElement.Parse(CStr(Tool.Sql(server, "SELECT [Bounds] FROM [dbo].[View] WHERE [TemplateID] = @p0", t))).<q:Anchor>.<q:DocTypes>.Single()).ToList()

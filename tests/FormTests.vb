@@ -6,14 +6,6 @@ Imports <xmlns:c="http://schemas.vendor.example/v6.0.0/canvas">
 Public Class FormTests
 	Private Shared ReadOnly XsiType As XName = "{http://www.w3.org/2001/XMLSchema-instance}type"
 
-	Private Shared Function Content(server As String, documentId As Object) As XElement
-		Return XElement.Parse(CStr(Tool.Sql(server, "SELECT [Content] FROM [dbo].[Canvas_Document] WHERE [DocumentID] = @p0", documentId)))
-	End Function
-
-	Private Shared Function Attr(e As XElement, key As String) As String
-		Return e.<c:Attributes>.<c:Attribute>.Single(Function(a) a.<c:Key>.Value = key).<c:Value>.Value
-	End Function
-
 	Private Shared Function AddForm(server As String, formType As String, documentType As Integer) As (Form As Object, Document As Guid)
 		Dim doc = Guid.NewGuid()
 		Tool.Sql(server, "INSERT INTO [dbo].[Canvas_Document] ([DocumentID], [Type], [Content]) VALUES (@p0, @p1, '')", doc, documentType)
@@ -46,19 +38,19 @@ SELECT @p0, @p1, @p2, @p3, @p4, @p5, @p6, (SELECT [FieldTypeID] FROM [dbo].[Form
 		Assert.True(r.Code = 0, r.Output)
 		Assert.Contains("Converting Designable forms into Canvas forms ...", r.Output)
 
-		Dim elements = Content(server, plain.Document).<c:Elements>.<c:Element>.ToList()
-		Dim layout = elements.Select(Function(e) $"{e.Attribute(XsiType).Value} {Attr(e, "X")},{Attr(e, "Y")} {Attr(e, "Width")}x{Attr(e, "Height")}")
+		Dim elements = Tool.Document(server, plain.Document).<c:Elements>.<c:Element>.ToList()
+		Dim layout = elements.Select(Function(e) $"{e.Attribute(XsiType).Value} {Tool.Attr(e, "X")},{Tool.Attr(e, "Y")} {Tool.Attr(e, "Width")}x{Tool.Attr(e, "Height")}")
 		Assert.Equal({"FormButton 10,10 80x25", "RectangleElement 0,45 660x425", "TextElement 0,45 660x30", "StringField 20,80 300x50",
 			"Int32Field 340,80 300x50", "BooleanField 340,135 300x50", "TextElement 0,205 660x30", "EntityDescriptionField 20,240 620x160",
 			"EntityField 20,405 300x50"}, layout)
 		Assert.Equal("true", elements(3).<c:IsRequired>.Value)
 		Assert.Equal("Title", elements(3).<c:ColumnName>.Value)
 		Assert.Contains("General", elements(2).<c:Text>.Value)
-		Dim tabs = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Guid))(Attr(Content(server, plain.Document), "TabIndexes"))
+		Dim tabs = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Guid))(Tool.Attr(Tool.Document(server, plain.Document), "TabIndexes"))
 		Assert.Equal({3, 4, 5, 7, 8, 0}.Select(Function(i) Guid.Parse(elements(i).<c:ID>.Value)), tabs)
 
 		' An empty data-list form takes the default form, without a Save button.
-		Dim defaults = Content(server, list.Document).<c:Elements>.<c:Element>.Select(Function(e) e.Attribute(XsiType).Value).ToList()
+		Dim defaults = Tool.Document(server, list.Document).<c:Elements>.<c:Element>.Select(Function(e) e.Attribute(XsiType).Value).ToList()
 		Assert.NotEmpty(defaults)
 		Assert.DoesNotContain("FormButton", defaults)
 	End Sub
@@ -74,15 +66,15 @@ INSERT INTO [dbo].[Explorer_Folder] ([EntityTypeID], [Name], [FormID]) SELECT 1,
 		Assert.True(r.Code = 0, r.Output)
 		Assert.Contains("Converting Event History and Process Manager forms ...", r.Output)
 		Assert.Equal(0, CInt(Tool.Sql(server, "SELECT COUNT(*) FROM [dbo].[Form] WHERE [FormID] IN (1, 2)")))
-		Dim docOf = Function(folder As String) Content(server, Tool.Sql(server, "SELECT f.[DocumentID] FROM [dbo].[Explorer_Folder] AS ef
+		Dim docOf = Function(folder As String) Tool.Document(server, Tool.Sql(server, "SELECT f.[DocumentID] FROM [dbo].[Explorer_Folder] AS ef
 INNER JOIN [dbo].[Form] AS f ON f.[FormID] = ef.[FormID]
 INNER JOIN [dbo].[Form_Type] AS ft ON ft.[FormTypeID] = f.[FormTypeID] AND ft.[CustomID] = 'canvas'
 WHERE ef.[Name] = @p0", folder))
 		Dim history = docOf("History").<c:Elements>.<c:Element>.Single()
 		Assert.Equal("EventHistoryView", history.Attribute(XsiType).Value)
 		Assert.Equal("Entity", history.<c:Scope>.Value)
-		Assert.Equal({"10", "10", "10", "10"}, {"X", "Y", "AnchorRight", "AnchorBottom"}.Select(Function(k) Attr(history, k)))
-		Dim process = docOf("Process").<c:Elements>.<c:Element>.Select(Function(e) $"{e.Attribute(XsiType).Value} {Attr(e, "Y")}")
+		Assert.Equal({"10", "10", "10", "10"}, {"X", "Y", "AnchorRight", "AnchorBottom"}.Select(Function(k) Tool.Attr(history, k)))
+		Dim process = docOf("Process").<c:Elements>.<c:Element>.Select(Function(e) $"{e.Attribute(XsiType).Value} {Tool.Attr(e, "Y")}")
 		Assert.Equal({"ProcessState 10", "ProcessView 70", "ProcessDecisions 200"}, process)
 	End Sub
 End Class

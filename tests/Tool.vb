@@ -1,4 +1,5 @@
 Imports System.Diagnostics
+Imports <xmlns:c="http://schemas.vendor.example/v6.0.0/canvas">
 
 ''' <summary>
 ''' Runs the built tool as a user does, against a fresh SQL Server stand-in folder for this test
@@ -95,6 +96,17 @@ Friend Module Tool
 				Return cmd.ExecuteScalar()
 			End Using
 		End Using
+	End Function
+
+	Friend Function Document(server As String, documentId As Object) As XElement
+		Return XElement.Parse(CStr(Sql(server, "SELECT [Content] FROM [dbo].[Canvas_Document] WHERE [DocumentID] = @p0", documentId)))
+	End Function
+
+	''' <summary>
+	''' The value of a canvas element's attribute entry.
+	''' </summary>
+	Friend Function Attr(e As XElement, key As String) As String
+		Return e.<c:Attributes>.<c:Attribute>.Single(Function(a) a.<c:Key>.Value = key).<c:Value>.Value
 	End Function
 
 	''' <summary>
