@@ -80,20 +80,25 @@ Public Class CanvasTests
 		Dim id = AddDocument(server, $"<DocumentContent xmlns=""http://schemas.vendor.example/v6.0.0/canvas"" {XSI}><Attributes/><Elements>
 <Element i:type=""ButtonElement""><Attributes/><Enabled><Text> [[~/canEdit]] </Text><Value/></Enabled><Hash>old</Hash><ID>{Guid.NewGuid()}</ID></Element>
 <Element i:type=""BatchField""><Attributes/><Hash>old</Hash><ID>{Guid.NewGuid()}</ID><EntityID><Text>[[~/parent]]</Text></EntityID><IsRequired><Text>[[~/canEdit]]</Text><Value>true</Value></IsRequired></Element>
+<Element i:type=""DateField""><Attributes/><Hash>old</Hash><ID>{Guid.NewGuid()}</ID><IsRequired><Text>[[~/order/needsDate]]</Text></IsRequired><ColumnID>3</ColumnID></Element>
 </Elements><Hash>old</Hash></DocumentContent>")
 		Upgrade(server)
 		Dim root = Tool.Document(server, id)
 		Dim vars = root.<c:Variables>.<c:Variable>.ToList()
-		Assert.Equal({"var1:Boolean:[[~/canEdit]]", "var2:Number:[[~/parent]]"}, vars.Select(Function(v) $"{v.<c:Name>.Value}:{v.<c:Type>.Value}:{v.<c:LocalValue>.Value}"))
+		Assert.Equal({"var1:Boolean:[[~/canEdit]]", "var2:Number:[[~/parent]]", "var3:Boolean:[[~/order/needsDate]]"}, vars.Select(Function(v) $"{v.<c:Name>.Value}:{v.<c:Type>.Value}:{v.<c:LocalValue>.Value}"))
 		Dim button = root.<c:Elements>.<c:Element>(0)
 		Dim batch = root.<c:Elements>.<c:Element>(1)
+		Dim dateField = root.<c:Elements>.<c:Element>(2)
 		Assert.Equal(vars(0).<c:ID>.Value, button.<c:Dynamics>.<c:Property>.Single(Function(p) p.<c:ClientPath>.Value = "enabled").<c:VariableID>.Value)
 		Assert.Empty(button.<c:Enabled>)
 		Assert.Equal("Entity", batch.<c:Scope>.Value)
 		Assert.Equal({"entityId:" & vars(1).<c:ID>.Value, "isRequired:" & vars(0).<c:ID>.Value},
 			batch.<c:Dynamics>.<c:Property>.Select(Function(p) p.<c:ServerPath>.Value & ":" & p.<c:VariableID>.Value))
 		Assert.Equal("true", batch.<c:IsRequired>.Value)
-		For Each hashed In {root, button, batch}
+		' A condition alone leaves IsRequired empty, bound to its variable.
+		Assert.Equal("isRequired:" & vars(2).<c:ID>.Value, dateField.<c:Dynamics>.<c:Property>.Select(Function(p) p.<c:ServerPath>.Value & ":" & p.<c:VariableID>.Value).Single())
+		Assert.Equal("", dateField.<c:IsRequired>.Single().Value)
+		For Each hashed In {root, button, batch, dateField}
 			Assert.NotEqual("old", hashed.<c:Hash>.Value)
 			Assert.False(String.IsNullOrEmpty(hashed.<c:Hash>.Value))
 		Next

@@ -29,7 +29,17 @@ Namespace ProspectDirector.Core.Canvas.Forms
         <DataMember> Public Property Label As String
     End Class
     <DataContract(Namespace:=NS)> Public MustInherit Class FormField : Inherits Element
-        <DataMember> Public Property IsRequired As Boolean
+        ''' <summary>Stored as text: CanvasV8 leaves it empty where a variable binds it.</summary>
+        <DataMember(Name:="IsRequired")> Private Required As String = XmlConvert.ToString(False)
+
+        Public Property IsRequired As Boolean
+            Get
+                Return Required = XmlConvert.ToString(True)
+            End Get
+            Set(value As Boolean)
+                Required = XmlConvert.ToString(value)
+            End Set
+        End Property
     End Class
     <DataContract(Namespace:=NS)> Public MustInherit Class ExtensionField : Inherits FormField
         <DataMember> Public Property ColumnID As Integer
