@@ -59,13 +59,20 @@ SELECT @p0, @p1, @p2, @p3, @p4, @p5, @p6, (SELECT [FieldTypeID] FROM [dbo].[Form
 	Public Sub ConvertFormsV1ReplacesEventHistoryAndProcessForms()
 		Dim server = Tool.Installed()
 		Tool.SetBack(server, "ConvertForms", 0)
+		' A trigger (in the stand-in's SQLite dialect) refuses the converted form of folder Refused.
 		Tool.Sql(server, "INSERT INTO [dbo].[Entity_Type] ([Name]) VALUES ('Project');
 INSERT INTO [dbo].[Form] ([FormTypeID]) SELECT [FormTypeID] FROM [dbo].[Form_Type] WHERE [CustomID] IN ('event.history', 'process.manager') ORDER BY [CustomID];
-INSERT INTO [dbo].[Explorer_Folder] ([EntityTypeID], [Name], [FormID]) SELECT 1, CASE f.[FormID] WHEN 1 THEN 'History' ELSE 'Process' END, f.[FormID] FROM [dbo].[Form] AS f;")
+INSERT INTO [dbo].[Explorer_Folder] ([EntityTypeID], [Name], [FormID]) SELECT 1, CASE f.[FormID] WHEN 1 THEN 'History' ELSE 'Process' END, f.[FormID] FROM [dbo].[Form] AS f;
+INSERT INTO [dbo].[Form] ([FormTypeID]) SELECT [FormTypeID] FROM [dbo].[Form_Type] WHERE [CustomID] = 'event.history';
+INSERT INTO [dbo].[Explorer_Folder] ([EntityTypeID], [Name], [FormID]) VALUES (1, 'Refused', 3);
+CREATE TRIGGER [Refuse] BEFORE UPDATE OF [FormID] ON [Explorer_Folder] WHEN NEW.[Name] = 'Refused' AND EXISTS (SELECT 1 FROM [Form] AS f INNER JOIN [Canvas_Document] AS d ON d.[DocumentID] = f.[DocumentID] WHERE f.[FormID] = NEW.[FormID] AND d.[Content] LIKE '%EventHistoryView%') BEGIN SELECT RAISE(ABORT, 'refused'); END;")
 		Dim r = Tool.Run($"/q /server:{server} /db:demo")
 		Assert.True(r.Code = 0, r.Output)
-		Assert.Contains("Converting Event History and Process Manager forms ...", r.Output)
-		Assert.Equal(0, CInt(Tool.Sql(server, "SELECT COUNT(*) FROM [dbo].[Form] WHERE [FormID] IN (1, 2)")))
+		' The console shows the tool's own lines only, and the step is recorded after the fallback.
+		Dim lines = r.Output.Split(vbLf).Select(Function(l) l.TrimEnd()).SkipWhile(Function(l) l <> "Execute Task: ConvertForms (v1)").Skip(1).TakeWhile(Function(l) Not l.StartsWith("Execute Script:"))
+		Assert.Equal({"Converting Event History and Process Manager forms ...", "Unable to convert form to canvas: Project / Refused"}, lines)
+		Assert.Equal(1, CInt(Tool.Sql(server, "SELECT [Version] FROM [dbo].[Object] WHERE [Name] = 'ConvertForms'")))
+		Assert.Equal(0, CInt(Tool.Sql(server, "SELECT COUNT(*) FROM [dbo].[Form] WHERE [FormID] IN (1, 2, 3)")))
 		Dim docOf = Function(folder As String) Tool.Document(server, Tool.Sql(server, "SELECT f.[DocumentID] FROM [dbo].[Explorer_Folder] AS ef
 INNER JOIN [dbo].[Form] AS f ON f.[FormID] = ef.[FormID]
 INNER JOIN [dbo].[Form_Type] AS ft ON ft.[FormTypeID] = f.[FormTypeID] AND ft.[CustomID] = 'canvas'
@@ -73,6 +80,7 @@ WHERE ef.[Name] = @p0", folder))
 		Dim history = docOf("History").<c:Elements>.<c:Element>.Single()
 		Assert.Equal("EventHistoryView", history.Attribute(XsiType).Value)
 		Assert.Equal("Entity", history.<c:Scope>.Value)
+		Assert.Empty(docOf("Refused").<c:Elements>.<c:Element>)
 		Assert.Equal({"10", "10", "10", "10"}, {"X", "Y", "AnchorRight", "AnchorBottom"}.Select(Function(k) Tool.Attr(history, k)))
 		Dim process = docOf("Process").<c:Elements>.<c:Element>.Select(Function(e) $"{e.Attribute(XsiType).Value} {Tool.Attr(e, "Y")}")
 		Assert.Equal({"ProcessState 10", "ProcessView 70", "ProcessDecisions 200"}, process)

@@ -92,6 +92,9 @@ Namespace ProspectDirector.Core.Objects
 			entry.SetAttributeValue("date", DateTime.Now.ToString("s"))
 			doc.Add(entry)
 			History = doc.ToString(SaveOptions.DisableFormatting)
+			' Also attaches a record that an earlier session loaded, so the change is saved when
+			' the current transaction commits.
+			Persist()
 		End Sub
 
 		''' <summary>
