@@ -450,8 +450,10 @@ WHERE [DocumentID] = @id;
         Dim dynamics As XElement = element.<Dynamics>.FirstOrDefault()
         If dynamics Is Nothing Then
             dynamics = <Dynamics/>
-            ' When created, Dynamics is placed directly after Attributes.
-            element.<Attributes>.FirstOrDefault()?.AddAfterSelf(dynamics)
+            ' When created, Dynamics is placed directly after Attributes, or last when the
+            ' element has none.
+            Dim attributes As XElement = element.<Attributes>.FirstOrDefault()
+            If attributes Is Nothing Then element.Add(dynamics) Else attributes.AddAfterSelf(dynamics)
         End If
 
         Return dynamics

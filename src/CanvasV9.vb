@@ -220,7 +220,7 @@ WHERE [DocumentID] = @id;
     Private Sub UpgradeBuiltinAction(action As Action)
         If (String.Equals(action.ID, "execute-rule", StringComparison.OrdinalIgnoreCase)) Then
             ' The guard keeps a rerun from inserting again: once the list has 4 entries,
-            ' nothing is added. The new parameter goes in at index 2, so earlier entries keep
+            ' nothing is added. The new parameter goes in at index 2 (or last), so earlier entries keep
             ' their positions and later ones shift up by one. This runs before the parameter
             ' renames, and the name "eventName" matches no rename case, so it passes through
             ' unchanged.
@@ -231,7 +231,7 @@ WHERE [DocumentID] = @id;
                     .Type = Services.Canvas.ParameterType.Text
                 }
 
-                action.Parameters.Insert(2, event_type_name)
+                action.Parameters.Insert(Math.Min(2, action.Parameters.Count), event_type_name)
 
             End If
         End If

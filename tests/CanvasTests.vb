@@ -80,7 +80,7 @@ Public Class CanvasTests
 		Dim id = AddDocument(server, $"<DocumentContent xmlns=""http://schemas.vendor.example/v6.0.0/canvas"" {XSI}><Attributes/><Elements>
 <Element i:type=""ButtonElement""><Attributes/><Enabled><Text> [[~/canEdit]] </Text><Value/></Enabled><Hash>old</Hash><ID>{Guid.NewGuid()}</ID></Element>
 <Element i:type=""BatchField""><Attributes/><Hash>old</Hash><ID>{Guid.NewGuid()}</ID><EntityID><Text>[[~/parent]]</Text></EntityID><IsRequired><Text>[[~/canEdit]]</Text><Value>true</Value></IsRequired></Element>
-<Element i:type=""DateField""><Attributes/><Hash>old</Hash><ID>{Guid.NewGuid()}</ID><IsRequired><Text>[[~/order/needsDate]]</Text></IsRequired><ColumnID>3</ColumnID></Element>
+<Element i:type=""DateField""><Hash>old</Hash><ID>{Guid.NewGuid()}</ID><IsRequired><Text>[[~/order/needsDate]]</Text></IsRequired><ColumnID>3</ColumnID></Element>
 </Elements><Hash>old</Hash></DocumentContent>")
 		Upgrade(server)
 		Dim root = Tool.Document(server, id)
@@ -95,7 +95,7 @@ Public Class CanvasTests
 		Assert.Equal({"entityId:" & vars(1).<c:ID>.Value, "isRequired:" & vars(0).<c:ID>.Value},
 			batch.<c:Dynamics>.<c:Property>.Select(Function(p) p.<c:ServerPath>.Value & ":" & p.<c:VariableID>.Value))
 		Assert.Equal("true", batch.<c:IsRequired>.Value)
-		' A condition alone leaves IsRequired empty, bound to its variable.
+		' A condition alone leaves IsRequired empty, bound to its variable, also where the element has no Attributes.
 		Assert.Equal("isRequired:" & vars(2).<c:ID>.Value, dateField.<c:Dynamics>.<c:Property>.Select(Function(p) p.<c:ServerPath>.Value & ":" & p.<c:VariableID>.Value).Single())
 		Assert.Equal("", dateField.<c:IsRequired>.Single().Value)
 		For Each hashed In {root, button, batch, dateField}
@@ -114,7 +114,8 @@ Public Class CanvasTests
 		Dim id = AddDocument(server, Doc(
 			$"<Element i:type=""RectangleElement""><Attributes><Attribute><Key>BackgroundColor</Key><Value>#EEEEEE</Value></Attribute><Attribute><Key>BorderColor</Key><Value>#123456</Value></Attribute></Attributes><ID>{Guid.NewGuid()}</ID></Element>" &
 			$"<Element i:type=""ChartElement""><Attributes><Attribute><Key>Style</Key><Value>{style}</Value></Attribute></Attributes><ID>{Guid.NewGuid()}</ID></Element>" &
-			Clickable("ButtonElement", "builtin", "execute-rule", Param("Entity ID", "Text"), Param("Script Name", "Text", "approve"), Param("Refresh", "Text", "1"))))
+			Clickable("ButtonElement", "builtin", "execute-rule", Param("Entity ID", "Text"), Param("Script Name", "Text", "approve"), Param("Refresh", "Text", "1")) &
+			Clickable("ButtonElement", "builtin", "execute-rule", Param("Script Name", "Text", "approve"))))
 		Upgrade(server)
 		Dim elements = Tool.Document(server, id).<c:Elements>.<c:Element>.ToList()
 		Assert.Equal("var(--base-2-back-color)", Tool.Attr(elements(0), "BackgroundColor"))
@@ -128,6 +129,7 @@ Public Class CanvasTests
 		Assert.Equal(scriptId, Guid.Parse(params(1).<c:Value>.Value))
 		Assert.Equal("approve", params(1).<c:Label>.Value)
 		Assert.Equal("true", params(3).<c:Value>.Value)
+		Assert.Equal({"scriptId:Script", "eventName:Text"}, elements(3).<c:OnClick>.<c:Parameters>.<c:Parameter>.Select(Function(p) p.<c:Name>.Value & ":" & p.<c:Type>.Value))
 	End Sub
 
 	<Fact>
