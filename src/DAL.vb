@@ -152,9 +152,8 @@ ORDER BY CASE [Type]
 FOR XML PATH('Object'), ROOT('Objects'), TYPE;
 ]]>.Value
 
-        ' When [Object] has no rows, the query yields NULL, so xml is Nothing here and the
-        ' Replace calls below throw.
-        Dim xml As String = CStr(ExecuteScalar(sql))
+        ' When [Object] has no rows, the query yields NULL, and the history is an empty root.
+        Dim xml As String = If(TryCast(ExecuteScalar(sql), String), "<Objects/>")
         ' These Replace calls match only these exact declaration strings, so a declaration
         ' with another prefix or quoting is left in the output.
         xml = xml.Replace("xmlns:s=""http://schemas.microsoft.com/2003/10/Serialization/""", String.Empty)

@@ -66,6 +66,12 @@ Public Class InstallTests
 		Assert.Equal({"System", "Object", "1"}, {objects(0).@type, objects(0).@name, objects(0).@version})
 		Assert.Equal("9", objects.Single(Function(o) o.@name = "Canvas").<History>.<Install>.@version)
 		Assert.Contains(vbLf & "  <Object type=""Table"" name=""Canvas_Document"" version=""1"">", r.Output.Replace(vbCr, ""))
+
+		' An object table without rows prints an empty history.
+		Tool.Sql(server, "DELETE FROM [dbo].[Object]")
+		r = Tool.Run($"/q /history /server:{server} /db:demo")
+		Assert.True(r.Code = 0, r.Output)
+		Assert.Contains("<Objects />", r.Output)
 	End Sub
 
 	<Fact>
