@@ -268,6 +268,7 @@ Friend NotInheritable Class DBX
                     Catch ex As Exception
                         Main.Log.Error("Failed to backup database.", ex)
                         ' A failed backup stops the upgrade before any script has run.
+                        Environment.ExitCode = ExitCode.Exception
                         Return
                     End Try
                 Else
@@ -277,11 +278,13 @@ Friend NotInheritable Class DBX
                         Console.WriteLine()
                         Console.Write("Upgrade database anyway (y/n)? ")
                         If Not Command.Confirm() Then
+                            Environment.ExitCode = ExitCode.UserAborted
                             Return
                         End If
                     Else
                         ' With /q, a requested backup that cannot be made skips the upgrade
                         ' without asking.
+                        Environment.ExitCode = ExitCode.Exception
                         Return
                     End If
                 End If

@@ -70,5 +70,14 @@ UPDATE [dbo].[Object] SET [Name] = 'Rules' WHERE [Name] = 'UpgradeRules';")
 		Assert.Contains("Backup database before upgrade (y/n)?", r.Output)
 		Assert.Contains("successfully upgraded", r.Output)
 		Assert.Single(Directory.GetFiles(Path.Combine(Tool.StandInDir, server, "Backup")))
+
+		' A backup that fails stops the upgrade, and the run fails.
+		Tool.SetBack(server, "Query_Template", 2)
+		Directory.Delete(Path.Combine(Tool.StandInDir, server, "Backup"), True)
+		File.WriteAllText(Path.Combine(Tool.StandInDir, server, "Backup"), "")
+		r = Tool.Run($"/q /backup /server:{server} /db:demo")
+		Assert.Equal(1, r.Code)
+		Tool.AssertInOrder(r.Output, "Failed to backup database.")
+		Assert.DoesNotContain("Execute Script: Prerequisites", r.Output)
 	End Sub
 End Class
