@@ -14,7 +14,6 @@ Friend NotInheritable Class CanvasV9
     Implements IDbxAction
 
     Private Shared ReadOnly Log As ILog = LogManager.GetLogger(Of CanvasV9)()
-    Private Shared ReadOnly XSI As XNamespace = "http://www.w3.org/2001/XMLSchema-instance"
 
     Private ReadOnly RuleScriptMap As Dictionary(Of String, Guid)
 
@@ -59,12 +58,11 @@ Friend NotInheritable Class CanvasV9
     End Sub
 
     Private Sub InitRuleScriptMap(dal As DAL)
-        ' XCData serves as a multi-line literal for the SQL. Trim removes the leading and
-        ' trailing line breaks.
-        Dim sql = New XCData("
+        ' Trim removes the leading and trailing line breaks of the multi-line literal.
+        Dim sql = "
 SELECT [ScriptID], [Name]
 FROM [dbo].[Rule_Script];
-").Value.Trim()
+".Trim()
 
         Using c = dal.CreateConnection()
             c.Open()
@@ -87,10 +85,10 @@ FROM [dbo].[Rule_Script];
     ''' Gets a list of canvas documents to upgrade
     ''' </summary>
     Private Function LoadDocuments(dal As DAL) As Dictionary(Of Guid, String)
-        Dim sql = New XCData("
+        Dim sql = "
 SELECT [DocumentID], [Content]
 FROM [dbo].[Canvas_Document];
-").Value.Trim()
+".Trim()
 
         ' Every document is read into memory before any is saved, so the reader is closed
         ' before the updates start.
@@ -118,11 +116,11 @@ FROM [dbo].[Canvas_Document];
     End Function
 
     Private Sub SaveDocument(dal As DAL, id As Guid, content As String)
-        Dim sql = New XCData("
+        Dim sql = "
 UPDATE [dbo].[Canvas_Document]
 SET [Content] = @content
 WHERE [DocumentID] = @id;
-").Value.Trim()
+".Trim()
 
         Using c = dal.CreateConnection()
             c.Open()
@@ -141,8 +139,7 @@ WHERE [DocumentID] = @id;
         ' This runs after every colour and action edit and before ToXML, so the hash covers
         ' the final values.
         doc.UpdateHash()
-        xml = Core.Canvas.DocumentContent.ToXML(doc)
-        Return xml
+        Return Core.Canvas.DocumentContent.ToXML(doc)
     End Function
 
     Private Sub UpgradeElement(e As Core.Canvas.Element)

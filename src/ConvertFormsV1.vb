@@ -1,4 +1,3 @@
-Imports System.Xml.Linq
 Imports NHibernate
 Imports Jade.Core
 Imports Jade.Data
@@ -109,7 +108,7 @@ WHERE ft.[CustomID] IN ('event.history', 'process.manager')
 ORDER BY ft.[CustomID], ef.[FolderID];
 "
 
-		Dim query As IQuery = CurrentSession.CreateSQLQuery(New XCData(SQL).Value, False)
+		Dim query As IQuery = CurrentSession.CreateSQLQuery(SQL, False)
 
 		Using New CoreTransaction()
 			Return query.List(Of Int32)().ToList()

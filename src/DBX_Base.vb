@@ -1,4 +1,3 @@
-Imports System.Xml.Linq
 Imports Jade.Core.CLI
 
 ''' <summary>
@@ -29,9 +28,7 @@ SET @sql = CONCAT(@sql, 'WITH COMPRESSION, COPY_ONLY, FORMAT, INIT;');
 EXEC (@sql);
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		MasterDAL.ExecuteNonQuery(sql_,
+		MasterDAL.ExecuteNonQuery(SQL,
 			New SqlClient.SqlParameter With {.ParameterName = "@db", .Value = CSB.DatabaseName},
 			New SqlClient.SqlParameter With {.ParameterName = "@backupFile", .Value = file}
 		)
@@ -78,9 +75,7 @@ EXEC (@sql);
 SELECT HAS_PERMS_BY_NAME(NULL, NULL, 'CREATE ANY DATABASE');
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return MasterDAL.QueryBoolean(sql_)
+		Return MasterDAL.QueryBoolean(SQL)
 	End Function
 
 	Protected Shared Function HasDatabaseAccess() As Boolean
@@ -88,9 +83,7 @@ SELECT HAS_PERMS_BY_NAME(NULL, NULL, 'CREATE ANY DATABASE');
 SELECT HAS_DBACCESS(@name);
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return MasterDAL.QueryBoolean(sql_,
+		Return MasterDAL.QueryBoolean(SQL,
 			New SqlClient.SqlParameter With {.ParameterName = "@name", .Value = CSB.DatabaseName}
 		)
 	End Function
@@ -100,9 +93,7 @@ SELECT HAS_DBACCESS(@name);
 SELECT HAS_PERMS_BY_NAME(@name, 'DATABASE', 'BACKUP DATABASE');
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return MasterDAL.QueryBoolean(sql_,
+		Return MasterDAL.QueryBoolean(SQL,
 			New SqlClient.SqlParameter With {.ParameterName = "@name", .Value = CSB.DatabaseName}
 		)
 	End Function
@@ -116,9 +107,7 @@ SELECT HAS_PERMS_BY_NAME(@name, 'DATABASE', 'BACKUP DATABASE');
 SELECT IS_ROLEMEMBER('db_owner');
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return TargetDAL.QueryBoolean(sql_)
+		Return TargetDAL.QueryBoolean(SQL)
 	End Function
 
 	Protected Shared Function HasRegistryRead() As Boolean
@@ -126,9 +115,7 @@ SELECT IS_ROLEMEMBER('db_owner');
 SELECT HAS_PERMS_BY_NAME('xp_instance_regread', 'OBJECT', 'EXECUTE');
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return MasterDAL.QueryBoolean(sql_)
+		Return MasterDAL.QueryBoolean(SQL)
 	End Function
 
 	Protected Shared Function HasViewAnyDatabase() As Boolean
@@ -136,9 +123,7 @@ SELECT HAS_PERMS_BY_NAME('xp_instance_regread', 'OBJECT', 'EXECUTE');
 SELECT HAS_PERMS_BY_NAME(NULL, NULL, 'VIEW ANY DATABASE');
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return MasterDAL.QueryBoolean(sql_)
+		Return MasterDAL.QueryBoolean(SQL)
 	End Function
 
 	Protected Shared Function HasViewDefinition() As Boolean
@@ -146,9 +131,7 @@ SELECT HAS_PERMS_BY_NAME(NULL, NULL, 'VIEW ANY DATABASE');
 SELECT HAS_PERMS_BY_NAME(@name, 'DATABASE', 'VIEW DEFINITION');
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return MasterDAL.QueryBoolean(sql_,
+		Return MasterDAL.QueryBoolean(SQL,
 			New SqlClient.SqlParameter With {.ParameterName = "@name", .Value = CSB.DatabaseName}
 		)
 	End Function
@@ -190,9 +173,7 @@ EXECUTE [dbo].[xp_instance_regread] N'HKEY_LOCAL_MACHINE',
 SELECT CONCAT(@backupDirectory, '\', @db, FORMAT(GETDATE(), '_yyyyMMdd_HHmmss_fff'),'.bak');
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return MasterDAL.QueryString(sql_,
+		Return MasterDAL.QueryString(SQL,
 			New SqlClient.SqlParameter With {.ParameterName = "@db", .Value = CSB.DatabaseName}
 		)
 	End Function

@@ -1,5 +1,4 @@
 Imports System.Runtime.Serialization
-Imports System.Xml.Linq
 Imports Jade.Core.Internals
 Imports Jade.Logging
 Imports ProspectDirector.Core.Settings
@@ -33,14 +32,13 @@ FROM [dbo].[System_Setting]
 WHERE [SettingID] = 'web.ui.framework.theme';
 "
 
-		' Trim drops the line breaks around the multi-line literal.
-		Dim xml As String = New XCData(SQL).Value.Trim()
 		Dim obj As FrameworkTheme = Nothing
 
 		Using conn = dal.CreateConnection()
 			conn.Open()
 
-			Using cmd = dal.CreateCommand(conn, xml)
+			' Trim drops the line breaks around the multi-line literal.
+			Using cmd = dal.CreateCommand(conn, SQL.Trim())
 				Using reader = cmd.ExecuteReader()
 					' With several rows, the last non-blank value wins.
 					While reader.Read()
@@ -72,17 +70,13 @@ SET [CurrentValue] = @xml
 WHERE [SettingID] = 'web.ui.login.theme';
 "
 
-		Dim _sql As String = New XCData(UPDATE).Value.Trim()
-		Dim _xml As String = ContractSerializer.ToXML(obj, False)
-		Dim _prms() As SqlClient.SqlParameter = {
-			New SqlClient.SqlParameter("@xml", _xml)
-		}
+		Dim xml As String = ContractSerializer.ToXML(obj, False)
 
 		Using conn = dal.CreateConnection()
 			conn.Open()
 			' This only updates. If no 'web.ui.login.theme' row exists, nothing is written and no
 			' error is raised.
-			dal.ExecuteNonQuery(conn, _sql, _prms)
+			dal.ExecuteNonQuery(conn, UPDATE.Trim(), New SqlClient.SqlParameter("@xml", xml))
 			conn.Close()
 		End Using
 	End Sub
@@ -93,87 +87,31 @@ WHERE [SettingID] = 'web.ui.login.theme';
 	''' </summary>
 	<DataContract(Namespace:=CoreNamespace, Name:="FrameworkTheme")>
 	Public NotInheritable Class FrameworkTheme
-		Private _Login As New LoginTheme()
 		<DataMember(Order:=1)>
-		Public Property Login As LoginTheme
-			Get
-				Return _Login
-			End Get
-			Set
-				_Login = Value
-			End Set
-		End Property
+		Public Property Login As New LoginTheme()
 
-		Private _UI As New UITheme()
 		<DataMember(Order:=2)>
-		Public Property UI As UITheme
-			Get
-				Return _UI
-			End Get
-			Set
-				_UI = Value
-			End Set
-		End Property
+		Public Property UI As New UITheme()
 
 		<DataContract(Namespace:=CoreNamespace)>
 		Public NotInheritable Class LoginTheme
-			Private _BackgroundColor As String = "#FFFFFF"
 			<DataMember(Order:=1)>
-			Public Property BackgroundColor As String
-				Get
-					Return _BackgroundColor
-				End Get
-				Set
-					_BackgroundColor = Value
-				End Set
-			End Property
+			Public Property BackgroundColor As String = "#FFFFFF"
 
-			Private _BackgroundImage As String
 			<DataMember(Order:=2)>
 			Public Property BackgroundImage As String
-				Get
-					Return _BackgroundImage
-				End Get
-				Set
-					_BackgroundImage = Value
-				End Set
-			End Property
 
-			Private _TextColor As String = "#000000"
 			<DataMember(Order:=3)>
-			Public Property TextColor As String
-				Get
-					Return _TextColor
-				End Get
-				Set
-					_TextColor = Value
-				End Set
-			End Property
+			Public Property TextColor As String = "#000000"
 		End Class
 
 		<DataContract(Namespace:=CoreNamespace)>
 		Public NotInheritable Class UITheme
-			Private _BackgroundColor As String = "#007ACC"
 			<DataMember(Order:=1)>
-			Public Property BackgroundColor As String
-				Get
-					Return _BackgroundColor
-				End Get
-				Set
-					_BackgroundColor = Value
-				End Set
-			End Property
+			Public Property BackgroundColor As String = "#007ACC"
 
-			Private _TextColor As String = "#FFFFFF"
 			<DataMember(Order:=2)>
-			Public Property TextColor As String
-				Get
-					Return _TextColor
-				End Get
-				Set
-					_TextColor = Value
-				End Set
-			End Property
+			Public Property TextColor As String = "#FFFFFF"
 		End Class
 	End Class
 End Class

@@ -1,5 +1,4 @@
 Imports System.Text
-Imports System.Xml.Linq
 Imports Jade.Data
 Imports Jade.Data.Entities
 Imports ProspectDirector.Core.Extensions
@@ -67,9 +66,7 @@ Friend NotInheritable Class UpgradePDEsV1 : Implements IDbxAction
 SELECT [Name] FROM [dbo].[Entity] WHERE [EntityID] = @entID
 "
 
-		Dim sql_ As String = New XCData(SQL).Value
-
-		Return CStr(dal.ExecuteScalar("SELECT [Name] FROM [dbo].[Entity] WHERE [EntityID] = @entID", New SqlClient.SqlParameter With {
+		Return CStr(dal.ExecuteScalar(SQL, New SqlClient.SqlParameter With {
 			.ParameterName = "@entID",
 			.Value = entID
 		}))
