@@ -223,12 +223,12 @@ WHERE [DocumentID] = @id;
             ' unchanged.
             If (action.Parameters?.Count < 4) Then
 
-                Dim event_type_name = New Core.Canvas.ActionParameter With {
+                Dim eventName = New Core.Canvas.ActionParameter With {
                     .Name = "eventName",
                     .Type = Services.Canvas.ParameterType.Text
                 }
 
-                action.Parameters.Insert(Math.Min(2, action.Parameters.Count), event_type_name)
+                action.Parameters.Insert(Math.Min(2, action.Parameters.Count), eventName)
 
             End If
         End If

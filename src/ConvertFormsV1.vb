@@ -27,20 +27,20 @@ Friend NotInheritable Class ConvertFormsV1 : Implements IDbxAction
 		dal.InitSystemSetting()
 
 		For Each g In folders
-			Dim error_ = False
+			Dim failed = False
 
 			Try
 				Using New CoreTransaction()
 					Dim folder = PersistableBase(Of ExplorerFolder, Int32).Load(g)
 					Dim form As CanvasForm = CanvasForm.Create()
 
-					Dim cnt = form.Document.Content
+					Dim content = form.Document.Content
 
 					Select Case folder.Form.FormType.CustomID
 						Case "event.history"
-							UpgradeEventHistory(cnt)
+							UpgradeEventHistory(content)
 						Case "process.manager"
-							UpgradeProcessManager(cnt)
+							UpgradeProcessManager(content)
 						' The query only returns these two types. Any other type would get an
 						' empty canvas.
 						Case Else
@@ -58,7 +58,7 @@ Friend NotInheritable Class ConvertFormsV1 : Implements IDbxAction
 					CurrentSession.Flush()
 				End Using
 			Catch ex As Exception
-				error_ = True
+				failed = True
 
 				' Failure details reach the log file only with debug enabled. The console warning
 				' comes from the fallback below.
@@ -67,7 +67,7 @@ Friend NotInheritable Class ConvertFormsV1 : Implements IDbxAction
 				End If
 			End Try
 
-			If Not error_ Then
+			If Not failed Then
 				Continue For
 			End If
 

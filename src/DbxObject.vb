@@ -168,20 +168,20 @@ Friend NotInheritable Class DbxObject
 		Dim lst = src.Where(Function(obj) types.Contains(obj.Type)).OrderBy(Function(obj) obj.Type).ThenBy(Function(obj) obj.Name).ToList()
 		Dim pass = 1
 		While (True)
-			Dim istNames = New List(Of DbxObject)()
+			Dim ready = New List(Of DbxObject)()
 			For Each obj In lst.Where(Function(o) Not names.Contains(o.Name))
 				If (names.IsSupersetOf(obj.Dependencies)) Then
-					istNames.Add(obj)
+					ready.Add(obj)
 				End If
 			Next
-			If (istNames.Count = 0) Then
+			If (ready.Count = 0) Then
 				Exit While
 			End If
 			If (verbose) Then
 				Console.WriteLine()
 				Log.InfoFormat("---- PASS #{0} ({1}) ----", pass, String.Join(", ", types))
 			End If
-			For Each obj In istNames
+			For Each obj In ready
 				dst.Add(obj)
 				names.Add(obj.Name)
 				If (verbose) Then

@@ -34,12 +34,12 @@ Friend NotInheritable Class DbxRename
 	End Sub
 
 	Private Shared Function LoadRenames() As List(Of DbxRename)
-		Dim nms = New List(Of DbxRename)()
+		Dim renames = New List(Of DbxRename)()
 		Dim root = LoadDocument("Renames.xml").Root
 		For Each item In root.Elements("renames").Elements("rename")
-			nms.Add(New DbxRename(item))
+			renames.Add(New DbxRename(item))
 		Next
-		Return nms
+		Return renames
 	End Function
 
 	Private Shared Function LoadDocument(ByVal path As String) As XDocument

@@ -163,12 +163,12 @@ WHERE [DocumentID] = @id;
                 Dim templateIDE As XElement = chart.<TemplateId>.FirstOrDefault()
 
                 If templateIDE IsNot Nothing Then
-                    Dim chartIDValue As Integer = 0
+                    Dim chartTemplateID As Integer = 0
 
-                    If Integer.TryParse(templateIDE.Value, chartIDValue) Then
+                    If Integer.TryParse(templateIDE.Value, chartTemplateID) Then
                         ' Only charts on the "document" template get the default type; other
                         ' charts, or a non-numeric TemplateId, just lose Unassigned.
-                        If chartIDValue = templateID Then
+                        If chartTemplateID = templateID Then
                             Dim value As Boolean = False
 
                             ' Boolean.TryParse accepts "true" or "false" in any case; any

@@ -35,11 +35,10 @@ Friend Module Main
 			DBX.Execute(p)
 
 			Dim q As Boolean = p("q")
-			' np is True when the np switch is absent. The pause happens only when neither q nor
-			' np is given.
-			Dim np As Boolean = Not p("np")
+			' The pause happens only when neither q nor np is given.
+			Dim pause As Boolean = Not p("np")
 
-			If Not q AndAlso np Then
+			If Not q AndAlso pause Then
 				Command.Pause(Nothing)
 			End If
 		End If
